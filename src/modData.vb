@@ -120,6 +120,7 @@ Module modData
         Catch Ex As Exception
             ExecSQLScalar = Nothing
             FacAssetKeyGen.Log(strSQL & vbTab & "ErNo/Msg: " & Err.Number & "/" & Err.Description)
+            Throw
         Finally
             objConn.Close()
             objCmd = Nothing

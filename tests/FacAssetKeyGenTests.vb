@@ -45,11 +45,11 @@ Public Class FacAssetKeyGenTests
     End Sub
 
     <Fact>
-    Public Sub FailedQueryIsLoggedInTheLookupLogDirAndCountsFromOne()
+    Public Sub FailedQueryIsLoggedInTheLookupLogDirAndPassedOn()
         Dim LogFile As String = Path.Combine(StandInFixture.LogDir, "FAKeyGen_" & Format(Today, "d MMM yyyy") & ".txt")
         StandInFixture.Exec("ALTER TABLE tblFAAssets RENAME TO tblFAAssetsAway") ' SQLite's words, run by the stand-in
         Try
-            Assert.Equal("0001-2026-PC-INV9", GetNextAssetCode(New Date(2026, 7, 1), "PC", "INV9"))
+            Assert.Throws(Of SqlException)(Function() GetNextAssetCode(New Date(2026, 7, 1), "PC", "INV9"))
         Finally
             StandInFixture.Exec("ALTER TABLE tblFAAssetsAway RENAME TO tblFAAssets")
         End Try
