@@ -49,6 +49,9 @@ Public Module FacAssetKeyGen
         sw.Write(Now() & " -> " & strData & vbNewLine)
         sw.Close()
 L0:
+        On Error GoTo -1
+        On Error Resume Next
+        sw.Close()
         sw = Nothing
     End Function
 
